@@ -192,7 +192,7 @@ Public Class ClassNamedPipe
                 If lpBytesRead > 0 Then
                     ReDim Preserve lpBuffer(lpBytesRead - 1)
                     strRcv = ASCenc.GetString(lpBuffer)
-                    If Not strRcv.StartsWith(ControlChars.NullChar.ToString) Then
+                    If Not strRcv.StartsWith(ControlChars.NullChar.ToString, StringComparison.Ordinal) Then
                         strSnd = ""
                         RaiseEvent Called(strRcv, strSnd)
                         lResult = pfncWritePipe(hPipe, strSnd)

@@ -1,0 +1,27 @@
+Public Class NamedPipeTests
+
+    Private Shared Sub Answer(ByVal strIn As String, ByRef strOut As String)
+        strOut = If(strIn = "big", New String("x"c, 10000), "echo:" & strIn)
+    End Sub
+
+    <Fact>
+    Public Sub ServerAnswersBothClientsUntilDisposed()
+        Dim Name As String = "PipeTest" & Win32Stub.Dir.GetHashCode()
+        Dim Server As New ClassNamedPipe(Name)
+        AddHandler Server.Called, AddressOf Answer
+        Assert.True(Server.WaitInit())
+        Assert.Equal("echo:hi", ClassNamedPipe.CommunicatePipe(Name, "hi"))
+        Assert.Equal("echo:hi", ClassNamedPipe.CommunicatePipeVar(Name, "hi"))
+        Assert.Equal(10000, ClassNamedPipe.CommunicatePipeVar(Name, "big").Length)
+        Assert.False(New ClassNamedPipe(Name).WaitInit())
+        Server.Dispose()
+        Assert.Equal("", ClassNamedPipe.CommunicatePipe(Name, "hi"))
+    End Sub
+
+    <Fact>
+    Public Sub ClientsOfAMissingPipeGetEmpty()
+        Assert.Equal("", ClassNamedPipe.CommunicatePipe("NoSuchPipe" & Win32Stub.Dir.GetHashCode(), "hi"))
+        Assert.Equal("", ClassNamedPipe.CommunicatePipeVar("NoSuchPipe" & Win32Stub.Dir.GetHashCode(), "hi"))
+    End Sub
+
+End Class
