@@ -233,6 +233,21 @@ Public NotInheritable Class DebugTrace
         End If
     End Function
 
+    Public Sub SetEventLogSource(ByVal source As String)
+        For Each tl As TraceListener In Listeners
+            If tl.GetType.Equals(GetType(EventLogTraceListener)) Then CType(tl, EventLogTraceListener).EventLog.Source = source
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Flushes every listener.
+    ''' </summary>
+    Public Sub Print()
+        For Each tl As TraceListener In Listeners
+            tl.Flush()
+        Next
+    End Sub
+
     Public Sub Print(ByVal message As String)
         PrintInternals(New DebugTracePrintData(message, EventLogEntryType.Information))
     End Sub

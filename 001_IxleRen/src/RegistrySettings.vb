@@ -13,8 +13,11 @@ Public NotInheritable Class RegistrySettings
         Public TraceLogFilter() As String
     End Class
 
-    Private StrKeyName As String = _
-       "SYSTEM\CurrentControlSet\Services\" & My.Application.Info.AssemblyName & "\Parameters"
+    ''' <summary>
+    ''' The service whose Parameters key holds the settings; set it before Load or Save.
+    ''' </summary>
+    Public ApplicationName As String = My.Application.Info.AssemblyName
+    Private StrKeyName As String
     Private Regkey As RegistryKey
 
     Public Settings As New SettingsData
@@ -74,6 +77,7 @@ Public NotInheritable Class RegistrySettings
 
     Private Sub RegKeyOpen()
         If Regkey Is Nothing Then
+            StrKeyName = "SYSTEM\CurrentControlSet\Services\" & ApplicationName & "\Parameters"
             Regkey = Registry.LocalMachine.OpenSubKey(StrKeyName, True)
             If Regkey Is Nothing Then
                 Regkey = Registry.LocalMachine.CreateSubKey(StrKeyName)
