@@ -6,7 +6,7 @@ Public Class NamedPipeTests
 
     <Fact>
     Public Sub ServerAnswersBothClientsUntilDisposed()
-        Dim Name As String = "PipeTest" & Win32Stub.Dir.GetHashCode()
+        Dim Name As String = "PipeTest"
         Dim Server As New ClassNamedPipe(Name)
         AddHandler Server.Called, AddressOf Answer
         Assert.True(Server.WaitInit())
@@ -20,8 +20,8 @@ Public Class NamedPipeTests
 
     <Fact>
     Public Sub ClientsOfAMissingPipeGetEmpty()
-        Assert.Equal("", ClassNamedPipe.CommunicatePipe("NoSuchPipe" & Win32Stub.Dir.GetHashCode(), "hi"))
-        Assert.Equal("", ClassNamedPipe.CommunicatePipeVar("NoSuchPipe" & Win32Stub.Dir.GetHashCode(), "hi"))
+        Assert.Equal("", ClassNamedPipe.CommunicatePipe("NoSuchPipe", "hi"))
+        Assert.Equal("", ClassNamedPipe.CommunicatePipeVar("NoSuchPipe", "hi"))
     End Sub
 
 End Class

@@ -8,7 +8,7 @@ Public Class TraceTests
             .TraceLogEnable = Enable, .TraceLogPath = Path, .TraceLogMaxSize = MaxSize, .TraceLogFilter = Filter})
     End Function
 
-    Private Shared Function ReadLog(ByVal Path As String) As String
+    Friend Shared Function ReadLog(ByVal Path As String) As String
         Using R As New StreamReader(New FileStream(Path, FileMode.Open, FileAccess.Read, FileShare.ReadWrite))
             Return R.ReadToEnd()
         End Using

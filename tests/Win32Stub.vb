@@ -5,7 +5,8 @@ Module Win32Stub
     Public ReadOnly Dir As String = MakeDir()
 
     Private Function MakeDir() As String
-        Dim D As String = IO.Path.Combine(IO.Path.GetTempPath(), "win32stub-test-" & Process.GetCurrentProcess().Id)
+        Dim D As String = IO.Path.Combine(IO.Path.GetTempPath(), "win32stub-test")
+        If IO.Directory.Exists(D) Then IO.Directory.Delete(D, True)
         IO.Directory.CreateDirectory(D)
         Environment.SetEnvironmentVariable("WIN32STUB_DIR", D)
         Return D

@@ -11,7 +11,8 @@ Public Class IxleRenEvControllerInstaller
         ' RegSettings must be filled before DebugTrace is built, since the trace receives it
         ' at construction.
         _DbgTrace.RegSettings.ApplicationName = My.Application.Info.AssemblyName()
-        _DbgTrace.DbgTrace = New IxleRen.DebugTrace(True, False, _DbgTrace.RegSettings)
+        _DbgTrace.RegSettings.Load()
+        _DbgTrace.DbgTrace = New IxleRen.DebugTrace(_DbgTrace.RegSettings.Settings)
         _DbgTrace.DbgTrace.SetEventLogSource(My.Application.Info.ProductName)
         _DbgTrace.DbgTrace.Print("IxleRenEvControllerInstaller .ctor")
         'Flash Debug Trace

@@ -5,18 +5,27 @@
  *   pipe/<name>            a named pipe "\\.\pipe\<name>" (Unix socket, name in lower case;
  *                          each message is a 4-byte length and its bytes)
  *   winsta/<station>/<desktop>   window stations (folders) and their desktops (folders in them)
+ *   session/<id>           a session with a signed-in user; the file holds its WinStation name
+ *   console                the id of the session at the console (absent: none)
+ * A process started in a session is a program run here (a .exe under mono). Handles are small
+ * numbers; a pointer-sized handle argument is read as an int.
  * Win32 error codes are reported by setting errno last, which Mono reads as the last error. */
 #define _GNU_SOURCE
 #include <ctype.h>
 #include <dirent.h>
 #include <errno.h>
 #include <pthread.h>
+#include <signal.h>
+#include <stdint.h>
 #include <stdio.h>
 #include <stdlib.h>
 #include <string.h>
 #include <sys/socket.h>
 #include <sys/stat.h>
+#include <spawn.h>
 #include <sys/un.h>
+#include <sys/wait.h>
+#include <time.h>
 #include <unistd.h>
 
 #define ERROR_FILE_NOT_FOUND 2
@@ -27,13 +36,16 @@
 #define ERROR_INVALID_NAME 123
 #define ERROR_PIPE_NOT_CONNECTED 233
 #define ERROR_MORE_DATA 234
+#define STILL_ACTIVE 259
+#define ERROR_NO_TOKEN 1008
 
-enum { FREE, PIPE_SERVER, PIPE_CLIENT, WINSTA };
+enum { FREE, PIPE_SERVER, PIPE_CLIENT, WINSTA, TOKEN, PROCESS, THREAD };
 typedef struct {
     int kind, fd, conn;          /* fd: listening or connected socket; conn: server's client */
     char *path;                  /* socket or station folder */
     unsigned char *msg;          /* the message being read, and how much of it is left */
     int msglen, msgpos;
+    int pid, code, killcode;     /* a process: its exit code (STILL_ACTIVE until reaped) */
 } Handle;
 
 #define MAXH 256
@@ -46,7 +58,8 @@ static int newhandle(int kind, int fd, char *path) {
     pthread_mutex_lock(&lock);
     for (int h = 1; h < MAXH; h++)
         if (handles[h].kind == FREE) {
-            handles[h] = (Handle){ kind, fd, -1, path, NULL, 0, 0 };
+            handles[h] = (Handle){ .kind = kind, .fd = fd, .conn = -1, .path = path,
+                                   .code = STILL_ACTIVE, .killcode = -1 };
             pthread_mutex_unlock(&lock);
             return h;
         }
@@ -233,7 +246,7 @@ int CallNamedPipeA(const char *name, const unsigned char *in, int inSize, unsign
     int fd = connectpipe(path);
     free(path);
     if (fd < 0) return fail(ERROR_FILE_NOT_FOUND, 0);
-    Handle h = { PIPE_CLIENT, fd, -1, NULL, NULL, 0, 0 };
+    Handle h = { .kind = PIPE_CLIENT, .fd = fd, .conn = -1 };
     int ok = sendmsg_(fd, in, inSize) ? readmsg(&h, fd, out, outSize, read)
                                       : fail(ERROR_PIPE_NOT_CONNECTED, 0);
     int err = errno;
@@ -252,10 +265,13 @@ int WaitNamedPipeA(const char *name, int timeout) {
     return fail(0, 1);
 }
 
+static void reap(Handle *h);
+
 int CloseHandle(int hObject) {
     if (hObject <= 0 || hObject >= MAXH || handles[hObject].kind == FREE)
         return fail(ERROR_INVALID_HANDLE, 0);
     Handle *h = &handles[hObject];
+    if (h->kind == PROCESS) reap(h);
     if (h->conn >= 0) close(h->conn);
     if (h->fd >= 0) close(h->fd);
     if (h->kind == PIPE_SERVER) unlink(h->path);   /* frees the name */
@@ -315,4 +331,138 @@ int EnumDesktopsA(int hWinSta, EnumNameProc proc, int lParam) {
 
 int CloseWindowStation(int hWinSta) {
     return get(hWinSta, WINSTA) ? CloseHandle(hWinSta) : fail(ERROR_INVALID_HANDLE, 0);
+}
+
+/* ---- wtsapi32, kernel32, advapi32: sessions and the processes started in them ---- */
+
+int WTSGetActiveConsoleSessionId(void) {
+    char *path = stubpath("console", NULL);
+    FILE *f = fopen(path, "r");
+    int id = -1;    /* 0xFFFFFFFF: no session at the console */
+    free(path);
+    if (f) {
+        if (fscanf(f, "%d", &id) != 1) id = -1;
+        fclose(f);
+    }
+    return id;
+}
+
+typedef struct { int SessionId; char *pWinStationName; int State; } WTS_SESSION_INFO;
+
+static int issession(const struct dirent *e) { return e->d_type == DT_REG && isdigit((unsigned char)e->d_name[0]); }
+
+int WTSEnumerateSessionsA(void *server, int reserved, int version, WTS_SESSION_INFO **info, int *count) {
+    struct dirent **names;
+    char *dir = stubpath("session", NULL), *text[MAXH];
+    int n = scandir(dir, &names, issession, alphasort), console = WTSGetActiveConsoleSessionId();
+    size_t size = 0;
+    *count = 0;
+    if (n < 0) n = 0;
+    if (n > MAXH) n = MAXH;
+    for (int i = 0; i < n; i++) {
+        char *path, line[256] = "";
+        FILE *f = asprintf(&path, "%s/%s", dir, names[i]->d_name) < 0 ? NULL : fopen(path, "r");
+        if (f && fgets(line, sizeof line, f)) line[strcspn(line, "\r\n")] = 0;
+        if (f) fclose(f);
+        free(path);
+        text[i] = strdup(line);
+        size += sizeof(WTS_SESSION_INFO) + strlen(line) + 1;
+    }
+    *info = malloc(size ? size : 1);
+    char *strings = (char *)(*info + n);
+    for (int i = 0; i < n; i++) {
+        int id = atoi(names[i]->d_name);
+        (*info)[i] = (WTS_SESSION_INFO){ id, strcpy(strings, text[i]), id == console ? 0 : 4 };  /* WTSActive, WTSDisconnected */
+        strings += strlen(text[i]) + 1;
+        free(text[i]);
+        free(names[i]);
+    }
+    if (n) free(names);
+    free(dir);
+    *count = n;
+    return fail(0, 1);
+}
+
+void WTSFreeMemory(void *memory) { free(memory); }
+
+int WTSQueryUserToken(int sessionId, intptr_t *token) {
+    struct stat st;
+    char *path, id[16];
+    snprintf(id, sizeof id, "%d", sessionId);
+    path = stubpath("session", id);
+    int found = stat(path, &st) == 0 && S_ISREG(st.st_mode);
+    free(path);
+    if (!found) return fail(ERROR_NO_TOKEN, 0);
+    *token = newhandle(TOKEN, -1, NULL);
+    return fail(0, 1);
+}
+
+typedef struct { intptr_t hProcess, hThread; int dwProcessId, dwThreadId; } PROCESS_INFORMATION;
+
+/* Runs the command line here: words split at spaces, "..." kept whole; a .exe runs under mono. */
+int CreateProcessAsUserA(int hToken, const char *app, const char *cmdLine, void *processAttr,
+                         void *threadAttr, int inherit, int flags, void *env, const char *dir,
+                         void *startupInfo, PROCESS_INFORMATION *pi) {
+    if (!get(hToken, TOKEN)) return fail(ERROR_INVALID_HANDLE, 0);
+    char *copy = strdup(cmdLine), *argv[66] = { "mono" }, *p = copy;
+    int argc = 1;
+    while (*p && argc < 65) {
+        while (*p == ' ') p++;
+        if (!*p) break;
+        int quoted = *p == '"';
+        argv[argc++] = p += quoted;
+        p += strcspn(p, quoted ? "\"" : " ");
+        if (*p) *p++ = 0;
+    }
+    argv[argc] = NULL;
+    size_t len = argc > 1 ? strlen(argv[1]) : 0;
+    char **run = len > 4 && strcasecmp(argv[1] + len - 4, ".exe") == 0 ? argv : argv + 1;
+    pid_t pid;
+    extern char **environ;
+    int err = argc > 1 ? posix_spawnp(&pid, run[0], NULL, NULL, run, environ) : ENOENT;
+    free(copy);
+    if (err) return fail(ERROR_FILE_NOT_FOUND, 0);
+    int hp = newhandle(PROCESS, -1, NULL);
+    handles[hp].pid = pid;
+    *pi = (PROCESS_INFORMATION){ hp, newhandle(THREAD, -1, NULL), pid, pid };
+    return fail(0, 1);
+}
+
+static void reap(Handle *h) {
+    int status;
+    pthread_mutex_lock(&lock);
+    if (h->code == STILL_ACTIVE && waitpid(h->pid, &status, WNOHANG) == h->pid)
+        h->code = WIFEXITED(status) ? WEXITSTATUS(status)
+                : h->killcode >= 0 ? h->killcode : 128 + WTERMSIG(status);
+    pthread_mutex_unlock(&lock);
+}
+
+int WaitForSingleObject(int hHandle, int milliseconds) {
+    struct timespec start, now;
+    clock_gettime(CLOCK_MONOTONIC, &start);
+    for (;;) {
+        Handle *h = get(hHandle, PROCESS);
+        if (!h) return fail(ERROR_INVALID_HANDLE, -1);   /* WAIT_FAILED */
+        reap(h);
+        if (h->code != STILL_ACTIVE) return fail(0, 0);   /* WAIT_OBJECT_0 */
+        clock_gettime(CLOCK_MONOTONIC, &now);
+        if (milliseconds != -1 && (now.tv_sec - start.tv_sec) * 1000 + (now.tv_nsec - start.tv_nsec) / 1000000 >= milliseconds)
+            return fail(0, 258);   /* WAIT_TIMEOUT */
+        usleep(10000);
+    }
+}
+
+int GetExitCodeProcess(int hProcess, int *exitCode) {
+    Handle *h = get(hProcess, PROCESS);
+    if (!h) return fail(ERROR_INVALID_HANDLE, 0);
+    reap(h);
+    *exitCode = h->code;
+    return fail(0, 1);
+}
+
+int TerminateProcess(int hProcess, int exitCode) {
+    Handle *h = get(hProcess, PROCESS);
+    if (!h) return fail(ERROR_INVALID_HANDLE, 0);
+    h->killcode = exitCode;
+    return kill(h->pid, SIGKILL) == 0 ? fail(0, 1) : fail(ERROR_INVALID_HANDLE, 0);
 }
