@@ -1,5 +1,10 @@
 Public Class NamedPipeTests
 
+    Shared Sub New()
+        ' Points the stand-in at the tests' folder before any pipe is made.
+        IO.Directory.CreateDirectory(Win32Stub.Dir)
+    End Sub
+
     Private Shared Sub Answer(ByVal strIn As String, ByRef strOut As String)
         strOut = If(strIn = "big", New String("x"c, 10000), "echo:" & strIn)
     End Sub

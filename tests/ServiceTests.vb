@@ -27,6 +27,8 @@ Public Class ServiceTests
     Private ReadOnly Controllers As IxleRenEvControllerCollection
 
     Public Sub New()
+        ' The tests themselves hold pool threads while they wait; the service's timers need more.
+        Threading.ThreadPool.SetMinThreads(16, 16)
         Dim Reg As New RegistrySettings With {.ApplicationName = Svc.ServiceName}
         Reg.Settings = New RegistrySettings.SettingsData With {
             .TraceLogEnable = True, .TraceLogPath = LogPath, .TraceLogMaxSize = 1024 * 1024, .TraceLogFilter = {}}

@@ -55,6 +55,7 @@ Public Class TraceTests
         T.SetEventLogSource("IxleRenTraceTest")
         T.Print("msg-info")
         T.Print("msg-error", EventLogEntryType.Error)
+        Environment.SetEnvironmentVariable("MONO_EVENTLOG_TYPE", Nothing)
         Dim Entries As String = String.Concat(Directory.GetFiles(EventDir, "*.log", SearchOption.AllDirectories).Select(AddressOf File.ReadAllText))
         Assert.DoesNotContain("msg-info", Entries)
         Assert.Contains("msg-error", Entries)

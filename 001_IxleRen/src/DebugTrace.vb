@@ -263,7 +263,14 @@ Public NotInheritable Class DebugTrace
     Private Sub PrintInternals(ByVal data As DebugTracePrintData)
         Dim forceTrace As Boolean = (data.Type = EventLogEntryType.Error Or data.Type = EventLogEntryType.Warning)
 
-        If PrintFilter(data, forceTrace) Then
+        ' Prints come from several threads, and a For Each over the filter Collections is not safe
+        ' on two threads at once.
+        Static ObjPrintFilterLock As New Object
+        Dim Filtered As Boolean
+        SyncLock ObjPrintFilterLock
+            Filtered = PrintFilter(data, forceTrace)
+        End SyncLock
+        If Filtered Then
 
             If StrWritePipeName Is Nothing Then
                 If data.sStackTrace <> "" Then data.sStackTrace = "<StackTrace List>" & vbCrLf & data.sStackTrace
