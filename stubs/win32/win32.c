@@ -100,6 +100,15 @@ static int connectpipe(const char *path) {
     return -1;
 }
 
+/* A client's connection to the live server of a pipe; -1 with the Win32 error set if none. */
+static int openpipe(const char *name) {
+    char *path = pipepath(name);
+    if (!path) return -1;
+    int fd = connectpipe(path);
+    free(path);
+    return fd < 0 ? fail(ERROR_FILE_NOT_FOUND, -1) : fd;
+}
+
 static int sendall(int fd, const void *buf, size_t n) {
     for (const char *p = buf; n > 0; ) {
         ssize_t w = send(fd, p, n, MSG_NOSIGNAL);
@@ -230,22 +239,15 @@ int SetNamedPipeHandleState(int hPipe, int *mode, void *maxCount, void *timeout)
 
 int CreateFileA(const char *name, int access, int share, void *security, int disposition,
                 int flags, int templ) {
-    char *path = pipepath(name);
-    if (!path) return -1;
-    int fd = connectpipe(path);
-    free(path);
-    if (fd < 0) return fail(ERROR_FILE_NOT_FOUND, -1);
-    return newhandle(PIPE_CLIENT, fd, NULL);
+    int fd = openpipe(name);
+    return fd < 0 ? -1 : newhandle(PIPE_CLIENT, fd, NULL);
 }
 
 int CallNamedPipeA(const char *name, const unsigned char *in, int inSize, unsigned char *out,
                    int outSize, int *read, int timeout) {
     *read = 0;
-    char *path = pipepath(name);
-    if (!path) return 0;
-    int fd = connectpipe(path);
-    free(path);
-    if (fd < 0) return fail(ERROR_FILE_NOT_FOUND, 0);
+    int fd = openpipe(name);
+    if (fd < 0) return 0;
     Handle h = { .kind = PIPE_CLIENT, .fd = fd, .conn = -1 };
     int ok = sendmsg_(fd, in, inSize) ? readmsg(&h, fd, out, outSize, read)
                                       : fail(ERROR_PIPE_NOT_CONNECTED, 0);
@@ -256,11 +258,8 @@ int CallNamedPipeA(const char *name, const unsigned char *in, int inSize, unsign
 }
 
 int WaitNamedPipeA(const char *name, int timeout) {
-    char *path = pipepath(name);
-    if (!path) return 0;
-    int fd = connectpipe(path);
-    free(path);
-    if (fd < 0) return fail(ERROR_FILE_NOT_FOUND, 0);
+    int fd = openpipe(name);
+    if (fd < 0) return 0;
     close(fd);
     return fail(0, 1);
 }
