@@ -6,6 +6,7 @@ Public Class NamedPipeTests
     End Sub
 
     Private Shared Sub Answer(ByVal strIn As String, ByRef strOut As String)
+        If strIn = "throw" Then Throw New InvalidOperationException("Bad call")
         strOut = If(strIn = "big", New String("x"c, 10000), "echo:" & strIn)
     End Sub
 
@@ -18,7 +19,16 @@ Public Class NamedPipeTests
         Assert.Equal("echo:hi", ClassNamedPipe.CommunicatePipe(Name, "hi"))
         Assert.Equal("echo:hi", ClassNamedPipe.CommunicatePipeVar(Name, "hi"))
         Assert.Equal(10000, ClassNamedPipe.CommunicatePipeVar(Name, "big").Length)
-        Assert.False(New ClassNamedPipe(Name).WaitInit())
+        ' A failing handler costs its call only, and its error is kept.
+        Assert.Equal("", ClassNamedPipe.CommunicatePipe(Name, "throw"))
+        Assert.Equal("echo:hi", ClassNamedPipe.CommunicatePipe(Name, "hi"))
+        Assert.Contains("Bad call", Server.InitErr)
+        ' A second server of the name fails, says why, and leaves the first one serving.
+        Dim Second As New ClassNamedPipe(Name)
+        Assert.False(Second.WaitInit())
+        Assert.Contains("Already Exists", Second.InitErr)
+        Second.Dispose()
+        Assert.Equal("echo:hi", ClassNamedPipe.CommunicatePipe(Name, "hi"))
         Server.Dispose()
         Assert.Equal("", ClassNamedPipe.CommunicatePipe(Name, "hi"))
     End Sub

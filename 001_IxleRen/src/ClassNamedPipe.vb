@@ -34,6 +34,8 @@ Public Class ClassNamedPipe
     Private Declare Function GlobalFree Lib "kernel32" (ByVal hMem As Integer) As Integer
     Private Declare Function InitializeSecurityDescriptor Lib "advapi32.dll" (ByVal pSecurityDescriptor As IntPtr, ByVal dwRevision As Integer) As Integer
     Private Declare Function SetSecurityDescriptorDacl Lib "advapi32.dll" (ByVal pSecurityDescriptor As IntPtr, ByVal bDaclPresent As Integer, ByVal pDacl As Integer, ByVal bDaclDefaulted As Integer) As Integer
+    Private Declare Function ConvertStringSecurityDescriptorToSecurityDescriptor Lib "advapi32.dll" Alias "ConvertStringSecurityDescriptorToSecurityDescriptorA" (ByVal StringSecurityDescriptor As String, ByVal StringSDRevision As Integer, ByRef SecurityDescriptor As IntPtr, ByVal SecurityDescriptorSize As IntPtr) As Integer
+    Private Declare Function LocalFree Lib "kernel32" (ByVal hMem As IntPtr) As IntPtr
     Private Const PIPE_ACCESS_INBOUND As Integer = &H1
     Private Const PIPE_ACCESS_OUTBOUND As Integer = &H2
     Private Const PIPE_ACCESS_DUPLEX As Integer = &H3
@@ -161,11 +163,9 @@ Public Class ClassNamedPipe
         Dim BlnEND As Boolean = False
         Try
             RaiseEvent BeforeInit()
-            lpSecurityAttributes = Marshal.AllocHGlobal(40)
-            '//セキュリティ記述子の初期化
-            lResult = InitializeSecurityDescriptor(lpSecurityAttributes, SECURITY_DESCRIPTOR_REVISION)
-            '//セキュリティ記述子にＮＵＬＬＤＡＣＬをセット
-            lResult = SetSecurityDescriptorDacl(lpSecurityAttributes, INVALID_HANDLE_VALUE, 0, 0)
+            '//Security descriptor: SYSTEM, Administrators and the owner have full access, interactive users read and write
+            lResult = ConvertStringSecurityDescriptorToSecurityDescriptor("D:(A;;GA;;;SY)(A;;GA;;;BA)(A;;GA;;;OW)(A;;GRGW;;;IU)", _
+                    SECURITY_DESCRIPTOR_REVISION, lpSecurityAttributes, IntPtr.Zero)
             '//SECURITY_ATTRIBUTES構造体をセット
             SetSecurityAttributes.nLength = Marshal.SizeOf(SetSecurityAttributes)
             SetSecurityAttributes.lpSecurityDescriptor = lpSecurityAttributes
@@ -194,7 +194,11 @@ Public Class ClassNamedPipe
                     strRcv = ASCenc.GetString(lpBuffer)
                     If Not strRcv.StartsWith(ControlChars.NullChar.ToString, StringComparison.Ordinal) Then
                         strSnd = ""
-                        RaiseEvent Called(strRcv, strSnd)
+                        Try
+                            RaiseEvent Called(strRcv, strSnd)
+                        Catch ex As Exception
+                            StrInitErr &= ex.Message & vbCrLf
+                        End Try
                         lResult = pfncWritePipe(hPipe, strSnd)
                     Else
                         strCmd = strRcv.Substring(1).ToUpper
@@ -215,11 +219,11 @@ Public Class ClassNamedPipe
         Catch ex As ThreadAbortException
 
         Catch ex As Exception
-
+            StrInitErr &= ex.Message & vbCrLf
         Finally
             '完全初期化
             lResult = CloseHandle(hPipe)
-            Marshal.FreeHGlobal(lpSecurityAttributes)
+            LocalFree(lpSecurityAttributes)
             EvtInit.Set()
         End Try
     End Sub
@@ -250,7 +254,9 @@ Public Class ClassNamedPipe
 
     '-----------------------------------------------------------
     Public Sub Dispose()
-        Dim strRet As String = Me.CommunicatePipe(ControlChars.NullChar & "END")
+        Dim strRet As String = ""
+        '//After a failed start the pipe of this name is another server's: send it no END
+        If WaitInit() Then strRet = Me.CommunicatePipe(ControlChars.NullChar & "END")
         If strRet.ToUpper = "END=OK" Then
             PipeThread.Join()
         Else
@@ -307,7 +313,7 @@ Public Class ClassNamedPipe
         Loop
         '//メッセージモードに設定
         lResult = SetNamedPipeHandleState(hPipe, PIPE_READMODE_MESSAGE, 0, 0)
-        If lResult = 0 Then Return ""
+        If lResult = 0 Then lResult = CloseHandle(hPipe) : Return ""
 
         Dim lpBuffer(4095) As Byte
         If strCmd Is Nothing Then strCmd = ""

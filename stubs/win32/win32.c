@@ -284,8 +284,12 @@ int CloseHandle(int hObject) {
 
 /* ---- advapi32: nothing to secure here ---- */
 
-int InitializeSecurityDescriptor(void *descriptor, int revision) { return fail(0, 1); }
-int SetSecurityDescriptorDacl(void *descriptor, int present, int dacl, int defaulted) { return fail(0, 1); }
+/* The descriptor is a copy of its SDDL text, freed with LocalFree. */
+int ConvertStringSecurityDescriptorToSecurityDescriptorA(const char *sddl, int revision, void **descriptor, void *size) {
+    *descriptor = strdup(sddl);
+    return fail(0, 1);
+}
+void *LocalFree(void *mem) { free(mem); return NULL; }
 
 /* ---- user32: window stations and desktops ---- */
 
