@@ -131,10 +131,13 @@ Public Class ClassWindowStation
         ' EnumDesktops needs WINSTA_ENUMDESKTOPS on this handle.
         WindowStationHandle = OpenWindowStation(WindowStationName, True, _
                          WINSTA_ENUMDESKTOPS Or WINSTA_ENUMERATE Or WINSTA_READSCREEN)
-        result = EnumDesktops(WindowStationHandle, AddressOf EnumDesktopProc, 0)
-        ' The handle is closed only after EnumDesktops returns, because the callbacks run during
-        ' that call.
-        CloseWindowStation(WindowStationHandle)
+        ' A zero handle would make EnumDesktops list the current station's desktops instead.
+        If WindowStationHandle <> 0 Then
+            result = EnumDesktops(WindowStationHandle, AddressOf EnumDesktopProc, 0)
+            ' The handle is closed only after EnumDesktops returns, because the callbacks run during
+            ' that call.
+            CloseWindowStation(WindowStationHandle)
+        End If
         strResult = CollectionToStringArray(colDesktops)
         GetDesktops = strResult
     End Function
