@@ -294,6 +294,11 @@ Public NotInheritable Class DebugTrace
 
                 For Each tl As TraceListener In ColBadTL
                     Listeners.Remove(tl)
+                    Try
+                        tl.Close()
+                    Catch ex As Exception
+                        ' Its write error is already in ErrMsg.
+                    End Try
                 Next
 
                 If ErrMsg <> "" Then Print(ErrMsg, EventLogEntryType.Error)
