@@ -282,7 +282,7 @@ int CloseHandle(int hObject) {
     return fail(0, 1);
 }
 
-/* ---- advapi32: nothing to secure here ---- */
+/* ---- advapi32, kernel32: security descriptors (nothing to secure here) ---- */
 
 /* The descriptor is a copy of its SDDL text, freed with LocalFree. */
 int ConvertStringSecurityDescriptorToSecurityDescriptorA(const char *sddl, int revision, void **descriptor, void *size) {
