@@ -169,8 +169,8 @@ Public Class ClassNamedPipe
             '//SECURITY_ATTRIBUTES構造体をセット
             SetSecurityAttributes.nLength = Marshal.SizeOf(SetSecurityAttributes)
             SetSecurityAttributes.lpSecurityDescriptor = lpSecurityAttributes
-            SetSecurityAttributes.bInheritHandle = INVALID_HANDLE_VALUE
-            lResult = WaitNamedPipe(StrPipeFullName, INVALID_HANDLE_VALUE)
+            SetSecurityAttributes.bInheritHandle = True
+            lResult = WaitNamedPipe(StrPipeFullName, NMPWAIT_WAIT_FOREVER)
             If lResult Then
                 Throw New Exception("Already Exists NamedPipe [" & StrPipeFullName & "]")
             End If
@@ -308,7 +308,7 @@ Public Class ClassNamedPipe
                                FILE_FLAG_WRITE_THROUGH, 0)
             If hPipe <> INVALID_HANDLE_VALUE Then Exit Do
             If Marshal.GetLastWin32Error <> ERROR_PIPE_BUSY Then Return ""
-            lResult = WaitNamedPipe("\\" & strHost & "\pipe\" & strPipe, INVALID_HANDLE_VALUE)
+            lResult = WaitNamedPipe("\\" & strHost & "\pipe\" & strPipe, NMPWAIT_WAIT_FOREVER)
             If lResult = 0 Then Return ""
         Loop
         '//メッセージモードに設定
