@@ -308,7 +308,7 @@ TryRunAgain:
          )
     End Sub
 
-    Private Shadows Sub _Process_EndSession(ByVal sender As IxleRenEvController, ByVal wParam As Integer, ByVal lParam As Integer)
+    Private Sub _Process_EndSession(ByVal sender As IxleRenEvController, ByVal wParam As Integer, ByVal lParam As Integer)
         Dim FuncRetError As String
         SyncLock ObjForLock
             FuncRetError = _
